@@ -11,11 +11,13 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Runtime.InteropServices;
 using System.Text;
 using Camera.Core;
 using GameCore.HotUpdate;
 using GameCore.HotUpdate.Battle.Show;
 using GameCore.HotUpdate.ReduxUI;
+using Il2CppInterop.Runtime;
 using UnityEngine;
 
 namespace Camera.Adapters;
@@ -76,6 +78,10 @@ internal static partial class CameraKeys
     /// frame.
     /// </summary>
     private static bool _isSetUp;
+    /// <summary>
+    /// The game's native field for the action being rebound, found by Apply.
+    /// </summary>
+    private const string ListeningActionField = "_listeningAction";
     private static nint _listeningActionClass;
     private static int _listeningActionOffset = -1;
 
@@ -287,6 +293,37 @@ internal static partial class CameraKeys
     private static bool AreHotKeysFree()
     {
         return !HotKeys.NeedsFrame || HotKeys.IsFree(Time.frameCount);
+    }
+
+    /// <summary>
+    /// Finds the game's native field that holds the action whose key is being rebound, which the
+    /// managed side of HotKeyManager does not show. Without it, that check stays off.
+    /// </summary>
+    private static void FindListeningActionField()
+    {
+        try
+        {
+            _listeningActionClass = Il2CppClassPointerStore<HotKeyManager>.NativeClassPtr;
+            IntPtr field = IL2CPP.GetIl2CppField(_listeningActionClass, ListeningActionField);
+            if (field == IntPtr.Zero)
+            {
+                _log($"could not find HotKeyManager.{ListeningActionField}, so the camera keys also work while a key is being rebound");
+                return;
+            }
+            _listeningActionOffset = (int)IL2CPP.il2cpp_field_get_offset(field);
+        }
+        catch (Exception e)
+        {
+            _log($"could not find HotKeyManager.{ListeningActionField}, so the camera keys also work while a key is being rebound: {e.Message}");
+        }
+    }
+
+    /// <summary>
+    /// Whether the game's key settings wait for a key: the listening field holds an action.
+    /// </summary>
+    private static bool IsRebindingAKey(HotKeyManager manager)
+    {
+        return _listeningActionOffset >= 0 && Marshal.ReadIntPtr(manager.Pointer + _listeningActionOffset) != IntPtr.Zero;
     }
 
     /// <summary>

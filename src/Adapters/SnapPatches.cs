@@ -370,18 +370,18 @@ internal static class SnapPatches
     }
 
     /// <summary>
-    /// Remembers when the camera button is pressed, while the camera is on the player.
+    /// Remembers when the camera button is pressed, while the camera is free.
     /// </summary>
     private static void NoteCameraButton()
     {
         try
         {
-            // A null camera counts as not following the player.
+            // A null camera counts as not free.
             var camera = WorldCamera.Existing();
-            var onPlayer = camera is not null && camera._cameraMode_k__BackingField == CameraMode.LockPlayer;
-            // The active source and whether the camera is locked on the player go to SnapRules,
-            // which alone decides whether this press counts as an ask to follow.
-            if (SnapRules.IsCameraButtonFollowAsk(Scope.Active(Time.frameCount), onPlayer))
+            var isFree = camera is not null && camera._cameraMode_k__BackingField == CameraMode.FreeView;
+            // The active source and whether the camera is free go to SnapRules, which alone
+            // decides whether this press counts as an ask to follow.
+            if (SnapRules.IsCameraButtonFollowAsk(Scope.Active(Time.frameCount), isFree))
             {
                 // Unscaled time is used because PlayerAsker also compares against
                 // Time.unscaledTime. The ask window is therefore not stretched or stopped by the
@@ -407,7 +407,7 @@ internal static class SnapPatches
             var source = Scope.Active(Time.frameCount);
             // Outside center-key mode, an unmarked call is left to the game untouched. In
             // center-key mode every call, marked or not, goes to the rules.
-            if (source == SnapSource.Unmarked && !_toggles.OnlyCenterKeyFollows)
+            if (source == SnapSource.None && !_toggles.OnlyCenterKeyFollows)
             {
                 return true; // the game's path
             }
@@ -468,7 +468,7 @@ internal static class SnapPatches
     {
         // Unmarked calls only reach Report in center-key mode, because in other modes
         // KeepViewIfSnap returns before judging them.
-        var how = source == SnapSource.Unmarked ? "unmarked" : source.ToString();
+        var how = source == SnapSource.None ? "unmarked" : source.ToString();
         var line = verdict switch
         {
             SnapVerdict.Kept => $"kept the view instead of snapping to your character ({how})",

@@ -262,6 +262,54 @@ internal static partial class ViewPatches
     }
 
     /// <summary>
+    /// The frame, after the game's own camera update: takes the game's base when there is none or
+    /// the follow camera changed, steps the view from this frame's input, and puts it on the follow
+    /// camera and, in free view, on the free camera.
+    /// </summary>
+    /// <param name="__instance">the world's camera manager.</param>
+    private static void AfterCameraUpdate(CameraManager __instance)
+    {
+        try
+        {
+            _lastCamera = __instance;
+            var settings = _settings;
+            var follow = __instance.FollowCamera;
+            if (!_hasBase || ((Il2CppObjectBase)follow).Pointer != _followCameraPointer)
+            {
+                CaptureBase(__instance, follow);
+            }
+
+            _suspension = Suspensions.Of(Flags(__instance), settings.IsRotateAllowedInBuildMode);
+            var deltaTime = Math.Min(Time.deltaTime, MaxStepSeconds);
+            var (push, isResetAsked) = ReadInput(__instance, settings, deltaTime);
+            ClearMouse();
+            var view = _driver.Step(push, isResetAsked, _suspension, _basePitch, deltaTime);
+            if (isResetAsked)
+            {
+                RestoreZoom(__instance);
+            }
+
+            ApplyToFollowCamera(__instance, view);
+            if (__instance.cameraMode == CameraMode.FreeView)
+            {
+                OrbitFreeCamera(__instance, view);
+            }
+        }
+        catch (Exception e)
+        {
+            PatchKit.Fail("turning the camera", e);
+        }
+    }
+
+    /// <summary>
+    /// Tells if a Unity object is there: a wrapper whose native object is set.
+    /// </summary>
+    private static bool IsAlive(Component component)
+    {
+        return component != null && ((Il2CppObjectBase)component).Pointer != IntPtr.Zero;
+    }
+
+    /// <summary>
     /// Puts the game's own turn back before its <c>Initialize</c>, then lets the new world start
     /// without this mod's hand on its view.
     /// </summary>

@@ -71,9 +71,7 @@ public static class Orbit
     if (turns == 0f)
       return (current, target);
 
-    current.Yaw += turns;
-    target.Yaw += turns;
-    return (current, target);
+    return (current with { Yaw = current.Yaw + turns }, target with { Yaw = target.Yaw + turns });
   }
 
   /// <summary>

@@ -1,7 +1,7 @@
 /*
  * Judges follow jumps in one of two modes. With OnlyCenterKeyFollows on, jumps the player asked
- * for and jumps from game sources are not kept. Unknown and viewed-floor jumps get their own
- * verdicts, and every other source is kept. With it off, each source's own toggle decides, and
+ * for and jumps from game sources are not kept. An unmarked jump to another floor or map is not
+ * kept either, one on the viewed floor is, and every other source is kept. With it off, each source's own toggle decides, and
  * sources with no toggle are allowed. ShouldKeepView reduces any verdict to kept or not.
  */
 namespace Camera.Core;
@@ -71,9 +71,9 @@ public static class SnapRules
         ? SnapVerdict.PlayerAsked
         : request.Source switch
         {
-          SnapSource.None => request.IsViewedFloor ? SnapVerdict.ViewedFloor : SnapVerdict.UnknownSource,
-          SnapSource.GameCamera or SnapSource.GameCameraKey or SnapSource.KeyFrame
-            or SnapSource.Visit or SnapSource.Trigger
+          SnapSource.None => request.IsViewedFloor ? SnapVerdict.Kept : SnapVerdict.AnotherFloor,
+          SnapSource.Cutscene or SnapSource.PhotoMode or SnapSource.WorldStart
+            or SnapSource.TutorialDoor or SnapSource.MapTravel
             => SnapVerdict.GameNeedsCamera,
           _ => SnapVerdict.Kept,
         };

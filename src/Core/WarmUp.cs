@@ -37,8 +37,8 @@ public static class WarmUp
         // so CanZoom is true
         var limits = ViewLimits.From(0f, 25f, 85f, -4f, 20f, 0.5f, 3f);
         var view = new ViewDriver(limits, 0f);
-        var keys = new HeldKeys(Forward: false, Right: true, Back: false, Left: false, Up: false, Down: false);
-        // only Right is held, so IsAny is true and the key input is used instead of ViewPush.None
+        var keys = new HeldKeys(RotateLeft: false, RotateRight: true, TiltUp: false, TiltDown: false, Raise: false, Lower: false);
+        // only RotateRight is held, so IsAny is true and the key input is used instead of ViewPush.None
         var input = keys.IsAny ? ViewInput.FromKeys(keys, new KeySpeeds(90f, 45f, 6f), 1f) : ViewPush.None;
         input += ViewInput.FromMouse(0f, 0f, 0.25f, false, false);
         input += ViewInput.FromScroll(0f, 1f);
