@@ -49,6 +49,7 @@ var hotKeys = new HotKeyManager();
 var touch = new CameraTouch();
 BattleShowWorld.Start(1);
 CameraManager camera = BattleShowWorld.Instance._CameraManager;
+Frames(0);
 
 for (string line; (line = Console.ReadLine()) != null;)
 {
