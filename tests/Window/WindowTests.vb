@@ -29,7 +29,7 @@ Module WindowTests
                 Console.WriteLine("passed " & test.Name)
             Catch ex As Reflection.TargetInvocationException
                 failed += 1
-                Console.WriteLine("FAILED " & test.Name & ": " & ex.InnerException.Message)
+                Console.WriteLine("FAILED " & test.Name & ": " & ex.GetBaseException().Message)
             End Try
         Next
         OnForm(Sub() form.Close())
@@ -168,7 +168,8 @@ Module WindowTests
         OnForm(Sub()
                    form.WindowState = FormWindowState.Minimized
                    Dim tray = form.GetType().GetProperty("Camera", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(form)
-                   tray.GetType().GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tray, New Object() {New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+                   ' A click on the tray icon comes to Mono's NotifyIcon as a mouse up, which raises Click.
+                   tray.GetType().GetMethod("OnMouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tray, New Object() {New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
                    Check(form.WindowState = FormWindowState.Normal, "the window stays " & form.WindowState.ToString())
                End Sub)
     End Sub
