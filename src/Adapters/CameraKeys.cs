@@ -301,20 +301,21 @@ internal static partial class CameraKeys
     /// </summary>
     private static void FindListeningActionField()
     {
+        string missing = $"could not find HotKeyManager.{ListeningActionField}, so the camera keys also work while a key is being rebound";
         try
         {
             _listeningActionClass = Il2CppClassPointerStore<HotKeyManager>.NativeClassPtr;
             IntPtr field = IL2CPP.GetIl2CppField(_listeningActionClass, ListeningActionField);
             if (field == IntPtr.Zero)
             {
-                _log($"could not find HotKeyManager.{ListeningActionField}, so the camera keys also work while a key is being rebound");
+                _log(missing);
                 return;
             }
             _listeningActionOffset = (int)IL2CPP.il2cpp_field_get_offset(field);
         }
         catch (Exception e)
         {
-            _log($"could not find HotKeyManager.{ListeningActionField}, so the camera keys also work while a key is being rebound: {e.Message}");
+            _log(missing + ": " + e.Message);
         }
     }
 

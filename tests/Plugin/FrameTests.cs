@@ -66,10 +66,11 @@ public class FrameTests
     public void MouseDrag_TurnsAndTilts_WithSensitivityAndInversion_AndOtherDragsStayWithTheGame()
     {
         var game = AtOnce().Set("Rotate", "MouseSensitivity", "0.5").Set("Rotate", "InvertY", "true");
-        var states = Enumerable.ToList(new[] { game.Run("drag Middle 20 10") }.Concat(new[] { game.Run("drag Left 100 0") }));
+        game.Run("drag Middle 20 10; drag Left 100 0");
 
-        Assert.Equal((10f, 50f), (states[0].Yaw, states[0].Pitch));
-        Assert.Equal((0f, 45f, -5f), (states[1].Yaw, states[1].Pitch, states[1].FreeX));
+        var states = game.States.ToList();
+        Assert.Equal((10f, 50f, 0f), (states[0].Yaw, states[0].Pitch, states[0].FreeX));
+        Assert.Equal((10f, 50f, -5f), (states[1].Yaw, states[1].Pitch, states[1].FreeX));
     }
 
     [Fact]

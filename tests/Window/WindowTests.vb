@@ -102,7 +102,7 @@ Module WindowTests
         Dim before = StandInLog()
         Click("air_server")
         Dim started = StandInLog()
-        Check(started.Length > before.Length AndAlso started.EndsWith("AirServer.exe " & vbLf), "AirServer was not started")
+        Check(started.Substring(before.Length) = "AirServer.exe " & vbLf, "AirServer was not started")
         Check(sent.Contains(Keys.Control Or Keys.D1), "Ctrl+1 not sent")
         OnForm(Sub() CheckScene("air_server"))
         Click("air_server")
