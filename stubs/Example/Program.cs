@@ -42,7 +42,7 @@ if (Array.IndexOf(args, "--toolkit") > 0)
     IL2CPPChainloader.Instance.Plugins["com.dev.survivallog.exiledtoolkit"] = new PluginInfo();
 }
 var plugin = new Camera.Plugin();
-IL2CPPChainloader.Instance.Plugins["com.dev.survivallog.camera"] = new PluginInfo { Instance = plugin };
+IL2CPPChainloader.Instance.Plugins["com.dev.survivallog.camera"] = new PluginInfo();
 plugin.Load();
 
 var hotKeys = new HotKeyManager();

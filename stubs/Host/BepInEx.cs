@@ -39,7 +39,6 @@ namespace BepInEx
 
     public sealed class PluginInfo
     {
-        public object Instance { get; init; }
     }
 }
 
@@ -78,9 +77,8 @@ namespace BepInEx.Configuration
 {
     public sealed class ConfigDescription
     {
-        public ConfigDescription(string description, object acceptableValues = null, params object[] tags) => (Description, Tags) = (description, tags);
+        public ConfigDescription(string description, object acceptableValues = null, params object[] tags) => Description = description;
         public string Description { get; }
-        public object[] Tags { get; }
     }
 
     public abstract class ConfigEntryBase

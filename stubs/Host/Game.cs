@@ -92,10 +92,9 @@ namespace GameCore.HotUpdate
 
     public class SettingManager
     {
-        public int Saves;
-
+        /// <summary>The binds are kept by HotKeyManager; saving them to disk is not stood in for.</summary>
         [MethodImpl(MethodImplOptions.NoInlining)]
-        public void SaveSetting() => Saves++;
+        public void SaveSetting() { }
     }
 
     /// <summary>The tutorial's door scene, which moves the camera to the character.</summary>
