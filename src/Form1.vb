@@ -157,6 +157,7 @@ Public Class Form1
 
         btnstop_recording.Visible = False
         btnpause.Visible = False
+        btnresume.Visible = False
         btnrecord.Visible = True
     End Sub
 
@@ -189,8 +190,12 @@ Public Class Form1
     Private Sub btnzoom_Click(sender As Object, e As EventArgs) Handles btnzoom.Click
 
         ' The whole file text is passed to Chrome as its command-line arguments.
-        Dim ZoomTextContent As String = My.Computer.FileSystem.ReadAllText("C:\Users\" & GetUserName() & "\Desktop\zoomlinkbtn.txt")
-        System.Diagnostics.Process.Start("chrome.exe", ZoomTextContent)
+        Try
+            Dim ZoomTextContent As String = My.Computer.FileSystem.ReadAllText("C:\Users\" & GetUserName() & "\Desktop\zoomlinkbtn.txt")
+            System.Diagnostics.Process.Start("chrome.exe", ZoomTextContent)
+        Catch ex As IO.IOException
+            MsgBox(ex.Message)
+        End Try
     End Sub
 End Class
 End Namespace

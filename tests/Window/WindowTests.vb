@@ -114,6 +114,7 @@ Module WindowTests
         OnForm(Sub()
                    Check(Button("btnrecord").Visible = Not isRecording, "Record shown wrong")
                    Check(Button("btnstop_recording").Visible = isRecording AndAlso Button("btnpause").Visible = isRecording, "Stop Recording and Pause shown wrong")
+                   If Not isRecording Then Check(Not Button("btnresume").Visible, "Resume shown")
                End Sub)
     End Sub
 
@@ -140,6 +141,11 @@ Module WindowTests
         sent.Clear()
         Click("btnstop_recording")
         Check(sent.SequenceEqual({Keys.Shift Or Keys.R}), "sent " & String.Join(" ", sent))
+        CheckRecording(False)
+        ' Stopped while paused, Resume goes with Pause.
+        Click("btnrecord")
+        Click("btnpause")
+        Click("btnstop_recording")
         CheckRecording(False)
         Kill("chrome.exe")
     End Sub
