@@ -65,6 +65,13 @@ Module WindowTests
         Return If(IO.File.Exists("standins.log"), IO.File.ReadAllText("standins.log"), "")
     End Function
 
+    ' What the stand-ins logged while the button was clicked.
+    Function StartedBy(name As String) As String
+        Dim before = StandInLog()
+        Click(name)
+        Return StandInLog().Substring(before.Length)
+    End Function
+
     ' Mono leaves Alt out of the KeyData of the keys SendKeys sends, so Shift+Alt+R arrives as Shift+R.
 
     Sub TestStartShowsWindowAndTrayIcon()
@@ -99,14 +106,10 @@ Module WindowTests
 
     Sub TestAirServerStartsOnceAndTurnsRed()
         Kill("AirServer.exe")
-        Dim before = StandInLog()
-        Click("air_server")
-        Dim started = StandInLog()
-        Check(started.Substring(before.Length) = "AirServer.exe " & vbLf, "AirServer was not started")
+        Check(StartedBy("air_server") = "AirServer.exe " & vbLf, "AirServer was not started")
         Check(sent.Contains(Keys.Control Or Keys.D1), "Ctrl+1 not sent")
         OnForm(Sub() CheckScene("air_server"))
-        Click("air_server")
-        Check(StandInLog() = started, "AirServer was started again while running")
+        Check(StartedBy("air_server") = "", "AirServer was started again while running")
         Kill("AirServer.exe")
     End Sub
 
@@ -120,16 +123,13 @@ Module WindowTests
 
     Sub TestRecordStartsChromeOnlyWhenNoneRuns()
         Kill("chrome.exe")
-        Dim before = StandInLog()
-        Click("btnrecord")
-        Dim started = StandInLog()
-        Check(started.Substring(before.Length) = "chrome.exe " & vbLf, "Chrome was not started: " & started.Substring(before.Length))
+        Dim started = StartedBy("btnrecord")
+        Check(started = "chrome.exe " & vbLf, "Chrome was not started: " & started)
         Check(sent.SequenceEqual({Keys.Shift Or Keys.S, Keys.Shift Or Keys.R}), "sent " & String.Join(" ", sent))
         CheckRecording(True)
         Click("btnstop_recording")
         sent.Clear()
-        Click("btnrecord")
-        Check(StandInLog() = started, "Chrome was started again while running")
+        Check(StartedBy("btnrecord") = "", "Chrome was started again while running")
         Check(sent.SequenceEqual({Keys.Shift Or Keys.R}), "sent " & String.Join(" ", sent))
         CheckRecording(True)
         Click("btnstop_recording")
@@ -164,9 +164,7 @@ Module WindowTests
 
     Sub TestZoomStartsChromeWithTheLinkFile()
         Dim link = IO.File.ReadAllText("C:/Users/" & Environment.UserName & "/Desktop/zoomlinkbtn.txt")
-        Dim before = StandInLog()
-        Click("btnzoom")
-        Check(StandInLog().Substring(before.Length) = "chrome.exe " & link, "Chrome was not started with the link")
+        Check(StartedBy("btnzoom") = "chrome.exe " & link, "Chrome was not started with the link")
         Kill("chrome.exe")
     End Sub
 
