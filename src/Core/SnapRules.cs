@@ -1,8 +1,8 @@
 /*
  * Judges follow jumps in one of two modes. With OnlyCenterKeyFollows on, jumps the player asked
- * for and jumps from game sources are not kept. An unmarked jump to another floor or map is not
- * kept either, one on the viewed floor is, and every other source is kept. With it off, each
- * source's own toggle decides, and sources with no toggle are allowed. ShouldKeepView reduces any verdict to kept or not.
+ * for, jumps from game sources and unmarked jumps to another floor or map are not kept, and every
+ * other jump is kept. With it off, each source's own toggle decides, and
+ * sources with no toggle are allowed. ShouldKeepView reduces any verdict to kept or not.
  */
 namespace Camera.Core;
 
