@@ -16,10 +16,6 @@ using GameCore.HotUpdate.ReduxUI;
 using HarmonyLib;
 using UnityEngine;
 
-//                      ___________________________________________________
-//   Camera\Adapters\   |       Game-facing snap handling              SnapPatches.cs |
-//                      |______________________________________________|
-
 namespace Camera.Adapters;
 
 /// <summary>
@@ -60,7 +56,7 @@ internal static class SnapPatches
     /// <summary>
     /// Hooks the snap guard and the moments the toggles need, each at most once.
     /// </summary>
-    /// <param name="harmony">comes from BepInExEntry file, used to hook into the game's code.</param>
+    /// <param name="harmony">comes from Plugin.Load, used to hook into the game's code.</param>
     /// <param name="toggles">from where to read which kinds of snap to keep.</param>
     /// <param name="log">used to write to game log file.</param>
     /// <param name="logFileOnly">same as log, but just written to log file.</param>

@@ -20,12 +20,6 @@ using Il2CppInterop.Runtime.InteropTypes;
 using UnityEngine;
 using UnityEngine.EventSystems;
 
-//                      ___________________________________________________
-//   Camera\Adapters\      |       Game view manipulations:         ViewPatches.cs |
-//                         |          turn, tilt, height. With input.|
-//                         |______________________________________________|
-
-
 namespace Camera.Adapters;
 
 /// <summary>
@@ -175,7 +169,7 @@ internal static partial class ViewPatches
     /// <summary>
     /// Hooks the game's camera, its mode changes, the scroll wheel and, when turning is on, its rotate input and mouse drags.
     /// </summary>
-    /// <param name="harmony">comes from BepInExEntry file, used to hook into the game's code.</param>
+    /// <param name="harmony">comes from Plugin.Load, used to hook into the game's code.</param>
     /// <param name="settings">from where user settings are read.</param>
     /// <param name="log">used to write the camera group of game log file.</param>
     public static void Apply(Harmony harmony, CameraSettings settings, Action<string> log)
