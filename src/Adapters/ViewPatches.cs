@@ -16,7 +16,6 @@ using GameCore.HotUpdate.Battle.Show;
 using GameCore.Scripts;
 using HarmonyLib;
 using Il2CppInterop.Runtime;
-using Il2CppInterop.Runtime.InteropTypes;
 using UnityEngine;
 using UnityEngine.EventSystems;
 
@@ -268,7 +267,7 @@ internal static partial class ViewPatches
             _lastCamera = __instance;
             var settings = _settings;
             var follow = __instance.FollowCamera;
-            if (!_hasBase || ((Il2CppObjectBase)follow).Pointer != _followCameraPointer)
+            if (!_hasBase || follow.Pointer != _followCameraPointer)
             {
                 CaptureBase(__instance, follow);
             }
@@ -300,7 +299,7 @@ internal static partial class ViewPatches
     /// </summary>
     private static bool IsAlive(Component component)
     {
-        return component != null && ((Il2CppObjectBase)component).Pointer != IntPtr.Zero;
+        return component != null && component.Pointer != IntPtr.Zero;
     }
 
     /// <summary>
@@ -336,7 +335,7 @@ internal static partial class ViewPatches
         // The pointer check makes sure the camera being turned back is the very object the base
         // was read from. When no turned view was ever applied, the game's rotation was never
         // changed and is left alone.
-        if (_hasBase && follow != null && ((Il2CppObjectBase)follow).Pointer == _followCameraPointer &&
+        if (_hasBase && follow != null && follow.Pointer == _followCameraPointer &&
             !_rotationApplied.IsDefault)
         {
             follow.transform.rotation = _baseRotation;
@@ -396,7 +395,7 @@ internal static partial class ViewPatches
         _basePitch = pitch > 180f ? pitch - 360f : pitch;
         // The native pointer is kept, rather than the managed wrapper, for the comparison in
         // RestoreGameAngle.
-        _followCameraPointer = ((Il2CppObjectBase)follow).Pointer;
+        _followCameraPointer = follow.Pointer;
         _follow = follow;
         _followTransform = target;
         // Both zooms come from the game's target values, so RestoreZoom can put them back later.
@@ -616,7 +615,7 @@ internal static partial class ViewPatches
         _lastMode = mode;
         // Entering free view assumes the free camera shows the follow camera's current view. Any
         // other mode leaves it unknown until OrbitFreeCamera next runs.
-        _freeApplied = mode == CameraMode.FreeView ? _rotationApplied : (View?)null;
+        _freeApplied = mode == CameraMode.FreeView ? _rotationApplied : null;
     }
 
     /// <summary>

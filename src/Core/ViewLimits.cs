@@ -4,7 +4,6 @@
  * callers whether yaw or zoom is limited at all.
  */
 using System;
-using Camera.Core;
 
 namespace Camera.Core;
 

@@ -2,7 +2,6 @@
  * remembers a per-view value for at most two views, so switching back and forth between two views
  * finds the earlier value again.
  */
-using Camera.Core;
 
 namespace Camera.Core;
 

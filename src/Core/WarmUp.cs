@@ -3,7 +3,6 @@
  * stands for a failed check; each check builds its own objects and hands nothing to the next.
  */
 using System;
-using Camera.Core;
 
 namespace Camera.Core;
 
