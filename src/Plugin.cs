@@ -24,7 +24,7 @@ namespace Camera
     /// after the toolkit when both are present.
     /// </summary>
     [BepInPlugin(Guid, "Camera", Version)]
-    [BepInDependency("com.dev.survivallog.exiledtoolkit", BepInDependency.DependencyFlags.SoftDependency)]
+    [BepInDependency(OptionalLive.ToolkitGuid, BepInDependency.DependencyFlags.SoftDependency)]
     public sealed class Plugin : BasePlugin
     {
         /// <summary>
@@ -50,7 +50,7 @@ namespace Camera
             // OptionalLive.Watch is called either way.
             if (!OptionalLive.IsToolkitInstalled)
             {
-                Log.LogInfo("Exiled's Toolkit is not installed, so settings are read once at start. Install Toolkit 0.4.0 or newer to change settings in game without a restart.");
+                Log.LogInfo(OptionalLive.MissingNote);
             }
 
             // The four Snap toggles are kept as ConfigEntry objects rather than values so that
