@@ -430,20 +430,20 @@ internal static partial class ViewPatches
             var held = CameraKeys.Held();
 
             // The reset key, or the centre key when it is set to reset the view, asks for a reset.
-            var center = UnityEngine.Input.anyKeyDown &&
-                         (CameraKeys.IsResetDown() ||
-                          settings.DoesCenterKeyResetView && CameraKeys.IsCenterDown());
-            // In the center test above, && binds tighter than ||, so the reset key asks for a
+            var isResetPressed = UnityEngine.Input.anyKeyDown &&
+                                 (CameraKeys.IsResetDown() ||
+                                  settings.DoesCenterKeyResetView && CameraKeys.IsCenterDown());
+            // In the reset test above, && binds tighter than ||, so the reset key asks for a
             // reset on its own. The center key asks only when DoesCenterKeyResetView is set, and
             // anyKeyDown limits both to the frame a key goes down. Keys, a reset included, are
             // used only while the keyboard is free for the camera, so a reset pressed while typing
             // is dropped, not kept.
-            if ((held.IsAny | center) && CameraKeys.IsKeyboardFree(camera))
+            if ((held.IsAny | isResetPressed) && CameraKeys.IsKeyboardFree(camera))
             {
                 // Key speeds are scaled by deltaTime. The mouse and scroll amounts below are whole
                 // totals for the frame and are not scaled.
                 input = ViewInput.FromKeys(held, settings.Speeds, deltaTime);
-                resetAsked = center;
+                resetAsked = isResetPressed;
             }
         }
 
