@@ -100,7 +100,7 @@ Public Class Form1
 
     End Sub
 
-    Private Sub NotifyIcon1_MouseDoubleClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Camera.Click
+    Private Sub Camera_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Camera.Click
         Me.WindowState = FormWindowState.Normal
         Me.Activate()
 
